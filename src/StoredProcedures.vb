@@ -66,7 +66,7 @@ Public Class StoredProcedures
 
     <Microsoft.SqlServer.Server.SqlProcedure()> _
     Public Shared Sub asp_Unzip(ByVal BackupPath As SqlString, ByVal BackupArchive As SqlString, <Runtime.InteropServices.Out()> ByRef BackupFile As SqlString)
-        Dim archivepath As String = (BackupPath.Value + ("\" + BackupArchive.Value))
+        Dim archivepath As String = Path.Combine(BackupPath.Value, BackupArchive.Value)
         Using SZip As ZipFile = ZipFile.Read(archivepath)
             With SZip
                 AddHandler .ExtractProgress, AddressOf HandleExtractProgress
