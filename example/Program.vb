@@ -44,6 +44,7 @@ Module Program
     End Function
 
     Private Function FromLiteral(ByVal type As Type, ByVal text As String) As Object
+        If text = "NULL" Then Return type.GetField("Null").GetValue(Nothing)
         If type Is GetType(SqlBinary) Then Return New SqlBinary(Convert.FromHexString(text.Substring(2)))
         If type Is GetType(SqlBytes) Then Return New SqlBytes(Convert.FromHexString(text.Substring(2)))
         If type Is GetType(SqlInt64) Then Return New SqlInt64(Long.Parse(text))

@@ -58,7 +58,7 @@ Public Class StoredProcedures
                 .ParallelDeflateThreshold = -1
                 AddHandler .SaveProgress, AddressOf HandleSaveProgress
                 .AddFile((BackupFile.Value + ".bak"), "")
-                .Comment = System.Text.Encoding.Default.GetString(CType(Comment, Byte()))
+                .Comment = If(Comment.IsNull, Nothing, System.Text.Encoding.Default.GetString(CType(Comment, Byte())))
                 .Save()
             End With
         End Using
@@ -107,7 +107,7 @@ Public Class StoredProcedures
                 With fileInfo
                     If UCase(.Extension) = UCase(Extension.Value) Then
                         Using SZip As ZipFile = New ZipFile(.FullName, Encoding.Default)
-                            bs.Add(New BackupsRow(System.Text.Encoding.Default.GetBytes(SZip.Comment), .Name, .LastWriteTime, .Length))
+                            bs.Add(New BackupsRow(System.Text.Encoding.Default.GetBytes(If(SZip.Comment, "")), .Name, .LastWriteTime, .Length))
                         End Using
                     End If
                 End With
@@ -128,7 +128,7 @@ Public Class StoredProcedures
     <Microsoft.SqlServer.Server.SqlFunction()> _
     Public Shared Function asf_GetBackupComment(ByVal BackupFile As SqlString) As SqlBinary
         Using SZip As ZipFile = New ZipFile(CStr(BackupFile), System.Text.Encoding.Default)
-            Return System.Text.Encoding.Default.GetBytes(SZip.Comment)
+            Return System.Text.Encoding.Default.GetBytes(If(SZip.Comment, ""))
         End Using
     End Function
 

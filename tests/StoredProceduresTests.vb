@@ -35,6 +35,10 @@ Public Class StoredProceduresTests
         Backup("acc", 1000)
         Assert.True(File.Exists(Path.Combine(folder, "acc.qvb")))
         Assert.Equal(comment, StoredProcedures.asf_GetBackupComment(Path.Combine(folder, "acc.qvb")).Value)
+        File.WriteAllBytes(Path.Combine(folder, "none.bak"), comment)
+        StoredProcedures.asp_Zip(Path.Combine(folder, "none"), SqlBinary.Null, ".qvb")
+        Assert.Empty(StoredProcedures.asf_GetBackupComment(Path.Combine(folder, "none.qvb")).Value)
+        Assert.Equal(2, StoredProcedures.asf_GetListOfBackups(folder, ".qvb").Cast(Of Object)().Count())
     End Sub
 
     <Fact>
