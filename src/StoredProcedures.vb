@@ -97,9 +97,9 @@ Public Class StoredProcedures
 
     <Microsoft.SqlServer.Server.SqlFunction(DataAccess:=DataAccessKind.Read, FillRowMethodName:="asf_GetListOfBackups_FillRow", TableDefinition:="fCOMMENT VARBINARY(128), fFILENAME NVARCHAR(50), fDATECREATED SMALLDATETIME, fCOMPSIZE BIGINT")> _
     Public Shared Function asf_GetListOfBackups(ByVal path As SqlString, ByVal Extension As SqlString) As IEnumerable
-        Dim bs As New System.Collections.ArrayList
+        Dim backups As New System.Collections.ArrayList
         If Not Directory.Exists(CStr(path)) Then
-            Return bs
+            Return backups
         End If
         For Each item As String In Directory.GetFiles(CStr(path))
             Try
@@ -107,22 +107,22 @@ Public Class StoredProcedures
                 With fileInfo
                     If UCase(.Extension) = UCase(Extension.Value) Then
                         Using SZip As ZipFile = New ZipFile(.FullName, Encoding.Default)
-                            bs.Add(New BackupsRow(System.Text.Encoding.Default.GetBytes(If(SZip.Comment, "")), .Name, .LastWriteTime, .Length))
+                            backups.Add(New BackupsRow(System.Text.Encoding.Default.GetBytes(If(SZip.Comment, "")), .Name, .LastWriteTime, .Length))
                         End Using
                     End If
                 End With
             Catch ex As System.Exception
             End Try
         Next
-        Return bs
+        Return backups
     End Function
 
     Public Shared Sub asf_GetListOfBackups_FillRow(ByVal ResultObj As Object, <Runtime.InteropServices.Out()> ByRef fCOMMENT As SqlBinary, <Runtime.InteropServices.Out()> ByRef fFILENAME As SqlString, <Runtime.InteropServices.Out()> ByRef fDATECREATED As SqlDateTime, <Runtime.InteropServices.Out()> ByRef fCOMPSIZE As SqlInt64)
-        Dim tmp As BackupsRow = CType(ResultObj, BackupsRow)
-        fCOMMENT = tmp.fCOMMENT
-        fCOMPSIZE = tmp.fCOMPSIZE
-        fDATECREATED = tmp.fDATECREATED
-        fFILENAME = tmp.fFILENAME
+        Dim row As BackupsRow = CType(ResultObj, BackupsRow)
+        fCOMMENT = row.fCOMMENT
+        fCOMPSIZE = row.fCOMPSIZE
+        fDATECREATED = row.fDATECREATED
+        fFILENAME = row.fFILENAME
     End Sub
 
     <Microsoft.SqlServer.Server.SqlFunction()> _
