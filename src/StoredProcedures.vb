@@ -52,12 +52,12 @@ Public Class StoredProcedures
 
     <Microsoft.SqlServer.Server.SqlProcedure()> _
     Public Shared Sub asp_Zip(ByVal BackupFile As SqlString, ByVal Comment As SqlBinary, ByVal Extension As SqlString)
-        Using AZip As ZipFile = New ZipFile((BackupFile.Value + Extension.Value), System.Text.Encoding.Default)
+        Using AZip As ZipFile = New ZipFile(BackupFile.Value + Extension.Value, System.Text.Encoding.Default)
             With AZip
                 .UseZip64WhenSaving = Zip64Option.AsNecessary
                 .ParallelDeflateThreshold = -1
                 AddHandler .SaveProgress, AddressOf HandleSaveProgress
-                .AddFile((BackupFile.Value + ".bak"), "")
+                .AddFile(BackupFile.Value + ".bak", "")
                 .Comment = If(Comment.IsNull, Nothing, System.Text.Encoding.Default.GetString(CType(Comment, Byte())))
                 .Save()
             End With
